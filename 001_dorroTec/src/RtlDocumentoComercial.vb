@@ -620,6 +620,10 @@ Public Class RtlDocumentoComercialLin
         Nova
         Removida
         Outro
+        Insert = Nova
+        Delete = Removida
+        Deleted = Removida
+        Existing = Outro
     End Enum
 
 End Class

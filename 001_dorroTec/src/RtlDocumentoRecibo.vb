@@ -196,6 +196,8 @@ Public Class RtlDocumentoReciboLin
         Nova
         Removida
         Outro
+        Ok = Nova
+        Deleted = Removida
     End Enum
 
 End Class

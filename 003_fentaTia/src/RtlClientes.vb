@@ -340,7 +340,7 @@ Public Class RtlClientes
 
                        NewId = RtlHlpDb.ClientesZennoroLastIdExternal(RangeInit, RangeEnd)
                        If NewId = 0 Then
-                           Int32.TryParse(RangeInit, NewId)
+                           Int64.TryParse(RangeInit, NewId)
                        End If
                    Case cRenroTia
                        NewId = RtlHlpDb.ClientesValsavanLastIdExternal()
@@ -392,7 +392,9 @@ Public Class RtlClientes
                retObjCliente = rtl.ClienteUpdate(retCliente)
                retObj.Type = retObjCliente.Type
                retObj.Message = retObjCliente.Message
-
+           Else
+               retObj.Type = retCliente.Type
+               retObj.Message = retCliente.Message
            End If
 
        Catch ex As Exception
@@ -410,7 +412,18 @@ Public Class RtlClientes
        Dim retCliente As RtlCliente = Nothing
        retObj = New RtlCliente
        Try
+           retCliente = ClienteGet(Codigo)
+           If retCliente.Type = EnumResultType.Noerror Then
+               retCliente.UserId = UserId
+               retCliente.PassWord = Password
 
+               Dim rtl As RtlRetailApi = New RtlRetailApi
+               rtl.mConnectionString = gl_Settings.ConnectionStringEx
+               rtl.ServiceControler = gl_Settings.ServiceController
+               retObj = rtl.ClienteUpdate(retCliente)
+           Else
+               retObj = retCliente
+           End If
        Catch ex As Exception
            retObj.Type = EnumResultType.Erro
            retObj.Message = "ClienteAutenticacaoUpdate Erro:: " & ex.Message
@@ -445,7 +458,7 @@ Public Class RtlClientes
                    NewId = RtlHlpDb.ClientesZennoroLastIdExternal(RangeInit, RangeEnd)
                    gl_Log.WriteEntry("ClienteInsert C :: " & NewId.ToString(), True)
                    If NewId = 0 Then
-                       Int32.TryParse(RangeInit, NewId)
+                       Int64.TryParse(RangeInit, NewId)
                    End If
                Case cRenroTia
                    NewId = RtlHlpDb.ClientesValsavanLastIdExternal()
