@@ -18,6 +18,17 @@ CREATE TABLE [Customer] (
     [SalesmanID] NVARCHAR(10), [ZoneID] NVARCHAR(10), [Comments] NVARCHAR(500),
     [IntranetUsername] NVARCHAR(50), [IntranetPassword] NVARCHAR(50));
 
+CREATE TABLE [Family] ([FamilyID] NVARCHAR(6) PRIMARY KEY, [Description] NVARCHAR(255), [Level] INT, [ParentID] NVARCHAR(6), [LastChanged] DATETIME);
+CREATE TABLE [Item] ([ItemID] NVARCHAR(20) PRIMARY KEY, [Description] NVARCHAR(255), [FamilyID] NVARCHAR(6), [LastChanged] DATETIME);
+CREATE TABLE [Size] ([SizeID] INT PRIMARY KEY, [Description] NVARCHAR(50));
+CREATE TABLE [Color] ([ColorID] INT PRIMARY KEY, [Description] NVARCHAR(50));
+-- The sizes and colours each article is made in.
+CREATE TABLE [ItemCombination] ([ItemID] NVARCHAR(20), [SizeID] INT, [ColorID] INT, PRIMARY KEY ([ItemID], [SizeID], [ColorID]));
+CREATE TABLE [Barcode] ([Barcode] NVARCHAR(50) PRIMARY KEY, [ItemID] NVARCHAR(20), [SizeID] INT, [ColorID] INT);
+CREATE TABLE [Stock] ([ItemID] NVARCHAR(20), [SizeID] INT, [ColorID] INT, [WarehouseID] NVARCHAR(10), [Quantity] FLOAT);
+-- Price of each article on each price line (a customer's PriceLineID).
+CREATE TABLE [Price] ([ItemID] NVARCHAR(20), [PriceLineID] INT, [UnitPrice] FLOAT);
+
 -- Request table of the integration service (columns of SysOperation).
 CREATE TABLE [UX_velvovoRTLOperations] (
     [Id] INTEGER PRIMARY KEY AUTOINCREMENT, [ComandoId] INT, [ComandoTxt] NVARCHAR(4000), [ComandoRes] NVARCHAR(4000),
@@ -39,3 +50,16 @@ INSERT INTO [Customer] ([CustomerID], [OrganizationName], [FederalTaxID], [Addre
     (1, 'Consumidor Final', '999999990', '', '', '', 'PT', '', '', '', 'C', 1, 1, 'NUM', 'PP', '01', 'N', NULL, NULL),
     (2, 'Maria Fernandes', '123456789', 'Rua das Flores 10', 'Porto', '4000-100', 'PT',
      '220000001', '910000001', 'maria@exemplo.pt', 'C', 1, 2, 'NUM', 'PP', '01', 'N', 'maria', 'segredo');
+
+INSERT INTO [Family] VALUES ('ROUPA', 'Vestuário', 1, NULL, '2026-01-10 00:00:00'), ('CAMIS', 'Camisolas', 2, 'ROUPA', '2026-06-01 00:00:00'),
+    ('CALC', 'Calçado', 1, NULL, '2026-11-20 00:00:00');
+INSERT INTO [Item] VALUES ('CAM001', 'Camisola de lã', 'CAMIS', '2026-03-01 00:00:00'), ('CAM002', 'Camisola de algodão', 'CAMIS', '2026-09-15 00:00:00'),
+    ('SAP001', 'Sapatilha de corrida', 'CALC', '2026-11-30 00:00:00');
+INSERT INTO [Size] VALUES (1, 'S'), (2, 'M'), (3, 'L'), (40, '40');
+INSERT INTO [Color] VALUES (1, 'Branco'), (2, 'Preto'), (3, 'Azul');
+INSERT INTO [ItemCombination] VALUES ('CAM001', 1, 1), ('CAM001', 2, 1), ('CAM001', 1, 2), ('CAM002', 2, 3), ('CAM002', 3, 3), ('SAP001', 40, 1);
+INSERT INTO [Barcode] VALUES ('5600000000011', 'CAM001', 1, 1), ('5600000000021', 'CAM001', 2, 1), ('5600000000012', 'CAM001', 1, 2),
+    ('5600000000023', 'CAM002', 2, 3), ('5600000000033', 'CAM002', 3, 3), ('5600000000401', 'SAP001', 40, 1);
+INSERT INTO [Stock] VALUES ('CAM001', 1, 1, '1', 10), ('CAM001', 1, 1, '2', 4), ('CAM001', 2, 1, '1', 3),
+    ('CAM002', 2, 3, '1', 7), ('SAP001', 40, 1, '1', 2);
+INSERT INTO [Price] VALUES ('CAM001', 1, 29.9), ('CAM001', 2, 25), ('CAM002', 1, 19.9), ('CAM002', 2, 17.5), ('SAP001', 1, 59.9), ('SAP001', 2, 55);

@@ -870,11 +870,12 @@ Public Class ValsavanApi : Implements IValsavanApi, IDisposable
     Public Function DocumentosUltimaData(TipoDoc As String, Serie As String) As String Implements IValsavanApi.DocumentosUltimaData
 
         Dim RetVal As String = String.Empty
-        Dim res As RtlResult = Nothing
+        Dim res As New RtlResult
         Try
 
             res.Type = EnumResultType.Erro
             res.Message = "DocumentosUltimaData Erro:: Licenciamento incorrecto"
+            RetVal = res.Message
 
         Catch ex As Exception
             res = New RtlResult With {.Type = EnumResultType.Erro, .Message = "DocumentosUltimaData Erro:: " & ex.Message}

@@ -115,6 +115,69 @@ Public Module RtlHlpDb
 
 #Region "Artigos"
 
+    Private Const cArtigos As String = "[ItemID] AS Codigo, [Description] AS Descricao, [FamilyID] AS Familia, [LastChanged] AS DataUltAlteracao FROM [Item]"
+
+    Public Function ArtigoGet(Codigo As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT " & cArtigos & " WHERE [ItemID]=@Codigo", "@Codigo", Codigo)
+    End Function
+
+    ''' <summary>
+    ''' At most MaxElementos articles whose code is after DesdeExclusive and contains Contem, in
+    ''' code order.
+    ''' </summary>
+    Public Function ArtigosGet(DesdeExclusive As String, MaxElementos As Integer, Contem As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT TOP (@Max) " & cArtigos & " WHERE [ItemID]>@Desde AND [ItemID] LIKE @Contem ORDER BY [ItemID]",
+                        "@Max", MaxElementos, "@Desde", If(DesdeExclusive, ""), "@Contem", "%" & Contem & "%")
+    End Function
+
+    ''' <summary>
+    ''' At most MaxElementos articles changed on or after Desde, oldest change first.
+    ''' </summary>
+    Public Function ArtigosAlteradosGet(MaxElementos As Integer, Desde As Date) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT TOP (@Max) " & cArtigos & " WHERE [LastChanged]>=@Desde ORDER BY [LastChanged], [ItemID]", "@Max", MaxElementos, "@Desde", Desde)
+    End Function
+
+    ''' <summary>
+    ''' The article's price on the price line of the customer.
+    ''' </summary>
+    Public Function ArtigoPvpParaClienteGet(Artigo As String, Cliente As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT P.[UnitPrice] FROM [Price] P INNER JOIN [Customer] C ON C.[PriceLineID]=P.[PriceLineID] WHERE P.[ItemID]=@Artigo AND C.[CustomerID]=@Cliente",
+                        "@Artigo", Artigo, "@Cliente", Cliente)
+    End Function
+
+    Public Function ArtigoExistenciaArmazensGet(Codigo As String, Tamanho As Integer, Cor As Integer) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [ItemID] AS Artigo, [SizeID] AS TamanhoId, [ColorID] AS CorId, [WarehouseID] AS Armazem, [Quantity] AS Quantidade FROM [Stock] WHERE [ItemID]=@Codigo AND [SizeID]=@Tamanho AND [ColorID]=@Cor ORDER BY [WarehouseID]",
+                        "@Codigo", Codigo, "@Tamanho", Tamanho, "@Cor", Cor)
+    End Function
+
+    ''' <summary>
+    ''' Every size, or with Codigo those the article is made in.
+    ''' </summary>
+    Public Function TamanhosGet(Codigo As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [SizeID] AS TamanhoId, [Description] AS Descricao FROM [Size] WHERE @Codigo IS NULL OR [SizeID] IN (SELECT [SizeID] FROM [ItemCombination] WHERE [ItemID]=@Codigo) ORDER BY [SizeID]",
+                        "@Codigo", If(Codigo, DBNull.Value))
+    End Function
+
+    ''' <summary>
+    ''' Every colour, or with Codigo those the article is made in.
+    ''' </summary>
+    Public Function CoresGet(Codigo As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [ColorID] AS CorId, [Description] AS Descricao FROM [Color] WHERE @Codigo IS NULL OR [ColorID] IN (SELECT [ColorID] FROM [ItemCombination] WHERE [ItemID]=@Codigo) ORDER BY [ColorID]",
+                        "@Codigo", If(Codigo, DBNull.Value))
+    End Function
+
+    ''' <summary>
+    ''' The article's sizes and colours, in the order Ordem gives ([ColorID], [SizeID] or the reverse).
+    ''' </summary>
+    Public Function ArtigoCombinacoesGet(Codigo As String, Ordem As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [ItemID] AS Artigo, [SizeID] AS TamanhoId, [ColorID] AS CorId FROM [ItemCombination] WHERE [ItemID]=@Codigo ORDER BY " & Ordem, "@Codigo", Codigo)
+    End Function
+
+    Public Function ArtigoCodBarrasGet(Artigo As String, CorId As Integer, TamanhoId As Integer) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [ItemID] AS Artigo, [SizeID] AS TamanhoId, [ColorID] AS CorId, [Barcode] AS CodBarras FROM [Barcode] WHERE [ItemID]=@Artigo AND [ColorID]=@Cor AND [SizeID]=@Tamanho ORDER BY [Barcode]",
+                        "@Artigo", Artigo, "@Cor", CorId, "@Tamanho", TamanhoId)
+    End Function
+
     ''' <summary>
     ''' Stock of the article in warehouse 1 of the alternative database; no row when it has none there.
     ''' </summary>
@@ -132,7 +195,56 @@ Public Module RtlHlpDb
 
 #End Region
 
+#Region "Famílias e países"
+
+    Private Const cFamilias As String = "[FamilyID] AS Codigo, [Description] AS Nome, [Level] AS Nivel, [ParentID] AS Pai, [LastChanged] AS DataUltAlteracao FROM [Family]"
+
+    Public Function FamiliaGet(Codigo As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT " & cFamilias & " WHERE [FamilyID]=@Codigo", "@Codigo", Codigo)
+    End Function
+
+    Public Function FamiliasGet(DesdeExclusive As String, MaxElementos As Integer) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT TOP (@Max) " & cFamilias & " WHERE [FamilyID]>@Desde ORDER BY [FamilyID]", "@Max", MaxElementos, "@Desde", If(DesdeExclusive, ""))
+    End Function
+
+    Public Function FamiliasAlteradasGet(MaxElementos As Integer, Desde As Date) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT TOP (@Max) " & cFamilias & " WHERE [LastChanged]>=@Desde ORDER BY [LastChanged], [FamilyID]", "@Max", MaxElementos, "@Desde", Desde)
+    End Function
+
+    Public Function PaisGet(Codigo As String) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT [CountryID] AS Pais, [Description] AS Nome FROM [Country] WHERE [CountryID]=@Codigo", "@Codigo", Codigo)
+    End Function
+
+    Public Function PaisesGet(DesdeExclusive As String, MaxElementos As Integer) As DataTable
+        Return Consulta(DbSysBuildConnectionString, "SELECT TOP (@Max) [CountryID] AS Pais, [Description] AS Nome FROM [Country] WHERE [CountryID]>@Desde ORDER BY [CountryID]", "@Max", MaxElementos, "@Desde", If(DesdeExclusive, ""))
+    End Function
+
+#End Region
+
 #Region "Utilitários"
+
+    ''' <summary>
+    ''' One T a row, each column put into the property of its name.
+    ''' </summary>
+    Public Function ParaLista(Of T As New)(dt As DataTable) As List(Of T)
+        Dim lista As New List(Of T)
+        For Each row As DataRow In dt.Rows
+            Dim o As New T
+            For Each col As DataColumn In dt.Columns
+                If Not IsDBNull(row(col)) Then CallByName(o, col.ColumnName, CallType.Let, row(col))
+            Next
+            lista.Add(o)
+        Next
+        Return lista
+    End Function
+
+    ''' <summary>
+    ''' The first row of dt, or an error result with Mensagem when there is none.
+    ''' </summary>
+    Public Function Um(Of T As {RtlResult, New})(dt As DataTable, Mensagem As String) As T
+        If dt.Rows.Count > 0 Then Return ParaLista(Of T)(dt)(0)
+        Return New T With {.Type = EnumResultType.Erro, .Message = Mensagem}
+    End Function
 
     ''' <summary>
     ''' Valor, or Omissao when Valor is Nothing or DBNull. Valor keeps its own type, so a Double
