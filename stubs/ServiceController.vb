@@ -7,7 +7,7 @@
 
 Namespace System.ServiceProcess
 
-    Public Class ServiceController
+    Partial Public Class ServiceController
 
         Public Sub New(name As String)
         End Sub
@@ -42,6 +42,14 @@ Namespace System.ServiceProcess
                 Case 128 : Return ClienteGravar(cn, dados, True)
                 Case 129 : Return ClienteGravar(cn, dados, False)
                 Case 130 : Return ClienteResposta(cn, Valor(dados, "Codigo"))
+                Case 131 : Return DocumentoGravar(cn, texto, True)
+                Case 132 : Return DocumentoGravar(cn, texto, False)
+                Case 133 : Return DocumentoAnular(cn, dados)
+                Case 134 : Return DocumentoResposta(cn, Valor(dados, "TpDoc"), Valor(dados, "Serie"), Valor(dados, "Numero"))
+                Case 135 : Return DocumentoImprimir(cn, dados)
+                Case 140 : Return ReciboGravar(cn, texto)
+                Case 142 : Return ReciboApagar(cn, dados)
+                Case 143 : Return ReciboResposta(cn, Valor(dados, "TpDoc"), Valor(dados, "Serie"), Valor(dados, "Numero"))
             End Select
             Return Falha("Comando " & command & " desconhecido.")
         End Function
@@ -81,7 +89,7 @@ Namespace System.ServiceProcess
             For i As Integer = 0 To ClienteColunas.GetLength(0) - 1
                 Dim v As String = Valor(campos, ClienteColunas(i, 0))
                 If ClienteColunas(i, 0) = "DescontoCabecalho" Or ClienteColunas(i, 0) = "Plafond" Then
-                    comando.Parameters.AddWithValue("@" & ClienteColunas(i, 1), Numero(v))
+                    comando.Parameters.AddWithValue("@" & ClienteColunas(i, 1), NumeroDe(v))
                 Else
                     comando.Parameters.AddWithValue("@" & ClienteColunas(i, 1), v)
                 End If
@@ -130,7 +138,7 @@ Namespace System.ServiceProcess
         ''' <summary>
         ''' A number as the requests write it, in the current culture; 0 when empty or unreadable.
         ''' </summary>
-        Private Shared Function Numero(texto As String) As Double
+        Private Shared Function NumeroDe(texto As String) As Double
             Dim d As Double
             Double.TryParse(texto, NumberStyles.Float, CultureInfo.CurrentCulture, d)
             Return d

@@ -29,6 +29,26 @@ CREATE TABLE [Stock] ([ItemID] NVARCHAR(20), [SizeID] INT, [ColorID] INT, [Wareh
 -- Price of each article on each price line (a customer's PriceLineID).
 CREATE TABLE [Price] ([ItemID] NVARCHAR(20), [PriceLineID] INT, [UnitPrice] FLOAT);
 
+-- Documents and receipts, kept by the integration service (stubs/ServiceController*.vb); their
+-- columns are named as the keys of its requests and answers.
+CREATE TABLE [Documento] (
+    [Tipo] NVARCHAR(10), [Serie] NVARCHAR(10), [Ano] INT, [Numero] INT, [DataCriacao] DATETIME, [Terceiro] NVARCHAR(20),
+    [Anulado] BIT NOT NULL DEFAULT 0, [Sector] NVARCHAR(10), [Vendedor] NVARCHAR(10), [Processo] NVARCHAR(50),
+    [Observacoes] NVARCHAR(500), [DocOrigem] NVARCHAR(50), [IvaIncluido] BIT, [DescargaMorada] NVARCHAR(100),
+    [DescargaLocalidade] NVARCHAR(50), [DescargaCodPostal] NVARCHAR(20), [DescargaPais] NVARCHAR(3), [DescargaData] NVARCHAR(20),
+    [DescargaHora] NVARCHAR(20), [TotalPortes] FLOAT, [TotalMercadoria] FLOAT, [TotalDescontosCab] FLOAT, [TotalIVA] FLOAT,
+    [TotalPagar] FLOAT, PRIMARY KEY ([Tipo], [Serie], [Ano], [Numero]));
+CREATE TABLE [DocumentoLinha] (
+    [Tipo] NVARCHAR(10), [Serie] NVARCHAR(10), [Ano] INT, [Numero] INT, [Linha] INT, [ArtigoId] NVARCHAR(20),
+    [ArtigoDescricao] NVARCHAR(1000), [Armazem] NVARCHAR(10), [ColorId] NVARCHAR(10), [SizeId] NVARCHAR(10), [Quantidade] FLOAT,
+    [PrecoUnitario] FLOAT, [TaxaDesconto] FLOAT, [PrecoUnitarioComDesconto] FLOAT, [TotalSemDesconto] FLOAT, [ValorDesconto] FLOAT,
+    [TotalComDesconto] FLOAT, [ValorIva] FLOAT);
+CREATE TABLE [Recibo] (
+    [Tipo] NVARCHAR(10), [Serie] NVARCHAR(10), [Numero] INT, [Terceiro] NVARCHAR(20), [Data] NVARCHAR(30), [MeioPagamento] INT,
+    [Obs] NVARCHAR(500), PRIMARY KEY ([Tipo], [Serie], [Numero]));
+CREATE TABLE [ReciboLinha] (
+    [Tipo] NVARCHAR(10), [Serie] NVARCHAR(10), [Numero] INT, [DocTipo] NVARCHAR(10), [DocSerie] NVARCHAR(10), [DocNumero] INT, [Valor] FLOAT);
+
 -- Request table of the integration service (columns of SysOperation).
 CREATE TABLE [UX_velvovoRTLOperations] (
     [Id] INTEGER PRIMARY KEY AUTOINCREMENT, [ComandoId] INT, [ComandoTxt] NVARCHAR(4000), [ComandoRes] NVARCHAR(4000),

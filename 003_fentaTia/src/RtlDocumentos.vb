@@ -419,14 +419,14 @@ Public Class RtlDocumentos : Implements IDisposable
                 Dim PathPDF As String = gl_Settings.PercursoPDF
                 Dim strfile As String = RtlResul.Message
                 ' The printed file name is cut at its last underscore. For example, "FT_A_123_1"
-                ' becomes "FT_A_123" and the file read is PercursoPDF\FT_A_123.pdf. A name with no
+                ' becomes "FT_A_123" and the file read is FT_A_123.pdf in PercursoPDF. A name with no
                 ' underscore makes Substring throw, which ends in the catch below.
                 strfile = strfile.Substring(0, strfile.LastIndexOf("_"))
 
                 DocPdf.Name = strfile
                 ' EncodeFile returns an empty string when the file cannot be read, so Imagem can
                 ' be empty while Type stays ResultOK.
-                DocPdf.Imagem = EncodeFile(PathPDF & "\" & strfile & ".pdf")
+                DocPdf.Imagem = EncodeFile(System.IO.Path.Combine(PathPDF, strfile & ".pdf"))
                 gl_Log.WriteEntry("DocumentoPdfGet Codificando : " & PathPDF & "\" & strfile, garvaRen2020.SbsLogger.LogEntryType.EntryError, 22100, True)
 
             Else

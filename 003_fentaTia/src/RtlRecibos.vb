@@ -62,15 +62,13 @@ Public Class RtlRecibos
 
     Public Function ReciboGet(tpdoc As String, serie As String, numero As Double) As RtlDocumentoRecibo
         Dim res As RtlDocumentoRecibo
-        Dim _tpdoc As String = String.Empty
-        Dim _numero As String = String.Empty
         Try
             ' A new interface object is made on each call, using the connection string and
             ' controller from the stored settings.
             Dim api As New RtlRetailApi
             api.mConnectionString = gl_Settings.ConnectionStringEx
             api.ServiceControler = gl_Settings.ServiceController
-            res = api.RecibosGet(_tpdoc, _numero, numero)
+            res = api.RecibosGet(tpdoc, serie, numero)
         Catch ex As Exception
             res = New RtlDocumentoRecibo
             res.Type = EnumResultType.Error
