@@ -71,7 +71,7 @@ Namespace System.ServiceProcess
         Private Function ClienteGravar(cn As SqlConnection, campos As Dictionary(Of String, String), novo As Boolean) As String
             Dim codigo As Long
             If Not Long.TryParse(Valor(campos, "Codigo"), codigo) Then Return Falha("Codigo de cliente <" & Valor(campos, "Codigo") & "> invalido.")
-            Dim existe As Boolean = Cmd(cn, "SELECT COUNT(*) FROM [Customer] WHERE [CustomerID]=@Id", "@Id", codigo).ExecuteScalar() > 0
+            Dim existe As Boolean = ClienteExiste(cn, codigo.ToString())
             If novo And existe Then Return Falha("Cliente <" & codigo & "> já existe.")
             If Not novo And Not existe Then Return Falha("Cliente <" & codigo & "> não existe.")
             Dim colunas As New List(Of String)
@@ -96,6 +96,10 @@ Namespace System.ServiceProcess
             Next
             comando.ExecuteNonQuery()
             Return ClienteResposta(cn, codigo.ToString())
+        End Function
+
+        Private Function ClienteExiste(cn As SqlConnection, codigo As String) As Boolean
+            Return CLng(Cmd(cn, "SELECT COUNT(*) FROM [Customer] WHERE [CustomerID]=@Id", "@Id", codigo).ExecuteScalar()) > 0
         End Function
 
         Private Function ClienteResposta(cn As SqlConnection, codigo As String) As String

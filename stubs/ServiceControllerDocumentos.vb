@@ -224,10 +224,6 @@ Namespace System.ServiceProcess
 
 #End Region
 
-        Private Function ClienteExiste(cn As SqlConnection, codigo As String) As Boolean
-            Return CLng(Cmd(cn, "SELECT COUNT(*) FROM [Customer] WHERE [CustomerID]=@Id", "@Id", codigo).ExecuteScalar()) > 0
-        End Function
-
         ''' <summary>
         ''' The text between the markers ini and fim, or "" when either is missing.
         ''' </summary>
