@@ -48,7 +48,7 @@ Namespace System.ServiceProcess
                 numero = CInt(Cmd(cn, "SELECT COALESCE(MAX([Numero]), 0) + 1 FROM [Documento] WHERE [Tipo]=@Tipo AND [Serie]=@Serie AND [Ano]=@Ano", "@Tipo", tipo, "@Serie", serie, "@Ano", ano).ExecuteScalar())
             Else
                 Dim chave As Object = DocumentoAno(cn, tipo, serie, Valor(cab, "Numero"))
-                If chave Is Nothing Then Return Falha("Documento <" & tipo & " " & serie & "/" & Valor(cab, "Numero") & "> não existe.")
+                If IsDBNull(chave) Then Return Falha("Documento <" & tipo & " " & serie & "/" & Valor(cab, "Numero") & "> não existe.")
                 ano = CInt(chave)
                 numero = CInt(Valor(cab, "Numero"))
                 For Each tabela As String In {"Documento", "DocumentoLinha"}
@@ -89,7 +89,7 @@ Namespace System.ServiceProcess
         End Function
 
         ''' <summary>
-        ''' The year of the newest document of that type, series and number, or Nothing.
+        ''' The year of the newest document of that type, series and number, or DBNull.
         ''' </summary>
         Private Function DocumentoAno(cn As SqlConnection, tipo As String, serie As String, numero As String) As Object
             Return Cmd(cn, "SELECT MAX([Ano]) FROM [Documento] WHERE [Tipo]=@Tipo AND [Serie]=@Serie AND [Numero]=@Numero", "@Tipo", tipo, "@Serie", serie, "@Numero", numero).ExecuteScalar()

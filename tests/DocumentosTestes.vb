@@ -146,7 +146,7 @@ Public Class DocumentosTestes
         Assert.True(rtl.DocumentoGet("ECL", "A", 1).DocHeader.Anulado)
         Assert.Equal(EnumResultType.error, rtl.DocumentoDelete("ECL", "A", 99).Type)
         d.DocHeader.Numero = 99
-        Assert.Equal(EnumResultType.error, rtl.DocumentoUpdate(d).Type)
+        Assert.Contains("Documento <ECL A/99> não existe.", rtl.DocumentoUpdate(d).Message)
     End Sub
 
     <Fact>

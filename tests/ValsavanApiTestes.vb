@@ -34,7 +34,7 @@ Public Class ValsavanApiTestes
         Assert.Contains("Contribuinte", api.ClienteUpdateEx("4", "Eva", "", "", "", "", "", "").Message)
 
         Assert.Contains("Password", api.ClienteAutenticacaoUpdate("3", "rui", "").Message)
-        Assert.Equal(EnumResultType.success, api.ClienteAutenticacaoUpdate("3", "rui", "pw").Type)
+        Assert.Equal(EnumResultType.success, Assert.IsType(Of RtlResult)(api.ClienteAutenticacaoUpdate("3", "rui", "pw")).Type)
         Assert.Equal("Rui Costa", api.ClientePorAutenticacaoGet("rui", "pw").Nome)
     End Sub
 
@@ -126,15 +126,18 @@ Public Class ValsavanApiTestes
     Public Async Function Soap_ServeOContratoNumEnderecoLocal() As Task
         Dim app = Program.Servico({"--urls", "http://127.0.0.1:5187"})
         Await app.StartAsync()
-        Dim resposta As String
+        Dim resposta, wsdl As String
         Using http As New Net.Http.HttpClient()
             Dim pedido As New Net.Http.StringContent("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><ArtigoGet xmlns=""http://tempuri.org/""><Codigo>CAM002</Codigo></ArtigoGet></s:Body></s:Envelope>", Encoding.UTF8, "text/xml")
             pedido.Headers.Add("SOAPAction", """http://tempuri.org/IValsavanApi/ArtigoGet""")
             resposta = Await (Await http.PostAsync("http://127.0.0.1:5187/ValsavanApi.svc", pedido)).Content.ReadAsStringAsync()
+            wsdl = Await http.GetStringAsync("http://127.0.0.1:5187/ValsavanApi.svc?wsdl")
         End Using
         Await app.StopAsync()
         Assert.Contains("Camisola de algodão", resposta)
         Assert.Contains(">success<", resposta)
+        Assert.Contains("RtlCliente""", wsdl)
+        Assert.DoesNotContain("&amp;""", wsdl)
     End Function
 
 End Class

@@ -19,8 +19,29 @@ Public Module Program
         builder.Services.AddSoapCore()
         builder.Services.AddTransient(Of ValsavanApi)()
         Dim app As WebApplication = builder.Build()
+        CType(app, IApplicationBuilder).Use(AddressOf WsdlComNomesSimples)
         CType(app, IApplicationBuilder).UseSoapEndpoint(Of ValsavanApi)("/ValsavanApi.svc", New SoapEncoderOptions(), SoapSerializer.DataContractSerializer)
         Return app
+    End Function
+
+    ''' <summary>
+    ''' SoapCore names the type of a ByRef parameter with its "&amp;" (RtlCliente&amp;), which no WSDL
+    ''' reader takes, and has no setting for it: the ?wsdl answer is served with the plain type name.
+    ''' </summary>
+    Private Async Function WsdlComNomesSimples(contexto As HttpContext, seguinte As RequestDelegate) As Task
+        If Not contexto.Request.Query.ContainsKey("wsdl") Then
+            Await seguinte(contexto)
+            Return
+        End If
+        Dim original As IO.Stream = contexto.Response.Body
+        Using wsdl As New IO.MemoryStream()
+            contexto.Response.Body = wsdl
+            Await seguinte(contexto)
+            contexto.Response.Body = original
+            Dim texto As String = Encoding.UTF8.GetString(wsdl.ToArray()).Replace("&amp;""", """")
+            contexto.Response.ContentLength = Encoding.UTF8.GetByteCount(texto)
+            Await contexto.Response.WriteAsync(texto)
+        End Using
     End Function
 
 End Module

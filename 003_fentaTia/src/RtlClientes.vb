@@ -410,7 +410,7 @@ Public Class RtlClientes
    Public Function ClienteAutenticacaoUpdate(Codigo As String, UserId As String, Password As String) As RtlResult
        Dim retObj As RtlResult = Nothing
        Dim retCliente As RtlCliente = Nothing
-       retObj = New RtlCliente
+       retObj = New RtlResult
        Try
            retCliente = ClienteGet(Codigo)
            If retCliente.Type = EnumResultType.Noerror Then
@@ -420,10 +420,10 @@ Public Class RtlClientes
                Dim rtl As RtlRetailApi = New RtlRetailApi
                rtl.mConnectionString = gl_Settings.ConnectionStringEx
                rtl.ServiceControler = gl_Settings.ServiceController
-               retObj = rtl.ClienteUpdate(retCliente)
-           Else
-               retObj = retCliente
+               retCliente = rtl.ClienteUpdate(retCliente)
            End If
+           retObj.Type = retCliente.Type
+           retObj.Message = retCliente.Message
        Catch ex As Exception
            retObj.Type = EnumResultType.Erro
            retObj.Message = "ClienteAutenticacaoUpdate Erro:: " & ex.Message
