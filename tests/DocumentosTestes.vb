@@ -112,6 +112,9 @@ Public Class DocumentosTestes
         Dim mau As RtlDocumentoComercial = docs.DocumentoInserirEx("2", "01-12-2026", "CAM001" & Chr(254) & "1" & Chr(254) & "1")
         Assert.Equal(EnumResultType.error, mau.Type)
         Assert.Contains("parametros", mau.Message)
+
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
+        Assert.Equal(2.5, docs.DocumentoInserirEx("2", "12-01-2026", linhas).DocLines(0).Quantidade)
     End Sub
 
     <Fact>
@@ -126,6 +129,9 @@ Public Class DocumentosTestes
         Assert.StartsWith("%PDF", Encoding.Latin1.GetString(impresso))
 
         Assert.Equal(EnumResultType.error, docs.DocumentoPdfGet("ECL", "A", 99).Type)
+        Dim batch As RtlRetailApi = RetailApi()
+        batch.ServiceControlerServer = "BATCH"
+        Assert.Equal(EnumResultType.success, batch.DocumentoPrintPdf("ECL", "A", 1).Type)
         Assert.Equal("1", docs.DocumentoArmazemDefault())
         Assert.Equal("2", docs.DocumentoArmazemOutlet())
     End Sub

@@ -424,8 +424,8 @@ Public Class RtlDocumentos : Implements IDisposable
                 strfile = strfile.Substring(0, strfile.LastIndexOf("_"))
 
                 DocPdf.Name = strfile
-                ' EncodeFile returns an empty string when the file cannot be read, so Imagem can
-                ' be empty while Type stays ResultOK.
+                ' EncodeFile throws when the file cannot be read, and the catch below answers an
+                ' error.
                 DocPdf.Imagem = EncodeFile(System.IO.Path.Combine(PathPDF, strfile & ".pdf"))
                 gl_Log.WriteEntry("DocumentoPdfGet Codificando : " & PathPDF & "\" & strfile, garvaRen2020.SbsLogger.LogEntryType.EntryError, 22100, True)
 
@@ -739,14 +739,15 @@ Public Class RtlDocumentos : Implements IDisposable
         Try
 
             If (sVal.Length > 0) Then
-                ' A dot is turned into a comma before parsing with the current culture, so "2.5"
-                ' becomes "2,5". An empty, null or unparseable value yields 0 instead of an error.
+                ' A dot is turned into a comma and the value read with the ERP's pt-PT comma decimal,
+                ' whatever the current culture, so "2.5" is 2.5. An empty value yields 0; one that
+                ' does not parse throws, and the document comes back as an error.
                 sRes = sVal.Replace(".", ",")
-                fRes = Convert.ToDouble(sRes)
+                fRes = Convert.ToDouble(sRes, Globalization.CultureInfo.GetCultureInfo("pt-PT"))
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
         Return fRes
     End Function
@@ -757,21 +758,21 @@ Public Class RtlDocumentos : Implements IDisposable
         Try
             Dim fs = New System.IO.FileStream(srcFile, System.IO.FileMode.Open)
             ' The whole file is read into one array, so its length must fit an Integer. Any
-            ' failure returns an empty string.
+            ' failure is thrown to the caller.
             ReDim bytes(CInt(fs.Length) - 1)
             fs.Read(bytes, 0, CInt(fs.Length))
             fs.Close()
             encodeStr = Convert.ToBase64String(bytes)
 
         Catch ex As Exception
-
+            Throw
         End Try
         Return encodeStr
     End Function
 
     ''' <summary>
-    ''' Overwrites destFile if it exists. Any failure, bad Base64 included, is swallowed, and
-    ''' nothing tells the caller.
+    ''' Overwrites destFile if it exists. Any failure, bad Base64 included, is thrown to the
+    ''' caller.
     ''' </summary>
     Public Sub DecodeFile(ByVal img As String, ByVal destFile As String)
         Dim bytes As Byte()
@@ -788,7 +789,7 @@ Public Class RtlDocumentos : Implements IDisposable
             fs.Close()
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

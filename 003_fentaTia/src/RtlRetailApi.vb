@@ -36,9 +36,8 @@ Public Class RtlRetailApi
     End Property
     ''' <summary>
     ''' An empty string means the local machine, and any other value except "BATCH" is a machine
-    ''' name. "BATCH", in any letter case, makes DocumentoInsert and ReciboInsert only queue the
-    ''' request row, with no signal and no wait. Only DocumentoPrintPdf, DocumentoInsert and
-    ''' ReciboInsert read this.
+    ''' name. "BATCH", in any letter case, makes DocumentoPrintPdf, DocumentoInsert and ReciboInsert
+    ''' only queue the request row, with no signal and no wait. Only these three read this.
     ''' </summary>
     Public Property ServiceControlerServer As String
         Get
@@ -383,6 +382,12 @@ Public Class RtlRetailApi
                     sc = New ServiceController(Me.mServiceController, Me.mServiceControllerServer)
                 End If
 
+            End If
+            If Not WaitService Then
+                ' Queued only, as in DocumentoInsert: Info means the request row was written.
+                Res.Type = EnumResultType.Info
+                Res.Message = ""
+                Return Res
             End If
 
             sc.ExecuteCommand(RtlServiceCommands.DocumentoPrintPdf)
@@ -873,6 +878,8 @@ Public Class RtlRetailApi
             If Not IsNothing(ex.InnerException) Then
                 doc.Message = doc.Message & vbCrLf & ex.InnerException.Message
             End If
+            ' The caller sends nothing: a partial request never reaches the service.
+            Throw
         End Try
     End Sub
 
@@ -1168,6 +1175,7 @@ Public Class RtlRetailApi
             If Not IsNothing(ex.InnerException) Then
                 doc.Message = doc.Message & vbCrLf & ex.InnerException.Message
             End If
+            Throw
         End Try
     End Sub
 
@@ -1346,10 +1354,10 @@ Public Class RtlRetailApi
     End Sub
 
     ''' <summary>
-    ''' Returns the text between the first match of sTag and the next "|" after it, or "" when the
-    ''' tag is absent. InStr counts from 1 and Substring from 0, hence the -1 on the start. Example:
-    ''' in "Estado= 1|Mensagem= ok|" the tag "Estado= " gives Pos 1 and PosEnd 10, so start is 1 + 8
-    ''' - 1 = 8, length is 10 - 9 = 1, and the result is "1".
+    ''' Returns the text between the first match of sTag and the next "|" after it (or the end of the
+    ''' text), or "" when the tag is absent. InStr counts from 1 and Substring from 0, hence the -1 on
+    ''' the start. Example: in "Estado= 1|Mensagem= ok|" the tag "Estado= " gives Pos 1 and PosEnd
+    ''' 10, so start is 1 + 8 - 1 = 8, length is 10 - 9 = 1, and the result is "1".
     ''' </summary>
     Private Function OperationExtract(sBuffer As String, sTag As String) As String
         Dim sRes As String = String.Empty
@@ -1362,7 +1370,7 @@ Public Class RtlRetailApi
                 Dim PosEnd = InStr(Pos, sBuffer, "|")
                 If PosEnd > 0 Then
                 Else
-                    PosEnd = sBuffer.Length
+                    PosEnd = sBuffer.Length + 1
                 End If
                 sRes = sBuffer.Substring(Pos + sTag.Length - 1, PosEnd - (Pos + sTag.Length))
             End If
