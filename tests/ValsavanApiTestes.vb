@@ -123,6 +123,16 @@ Public Class ValsavanApiTestes
     End Sub
 
     <Fact>
+    Public Sub RegistosDeSistema_GuardamOsCamposAoSerializar()
+        Dim log As SysLog = RtlHlpDb.GetCopy(New SysLog With {.Tipo = 1, .Message = "Erro", .Origem = "System"})
+        Assert.Equal("Erro", log.Message)
+        Assert.Equal("System", log.Origem)
+        Dim op As SysOperation = RtlHlpDb.GetCopy(New SysOperation With {.ComandoId = 131, .ComandoStatus = 2, .CallerId = "g"})
+        Assert.Equal(131, op.ComandoId)
+        Assert.Equal("g", op.CallerId)
+    End Sub
+
+    <Fact>
     Public Async Function Soap_ServeOContratoNumEnderecoLocal() As Task
         Dim app = Program.Servico({"--urls", "http://127.0.0.1:5187"})
         Await app.StartAsync()
