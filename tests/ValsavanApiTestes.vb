@@ -62,6 +62,13 @@ Public Class ValsavanApiTestes
         Assert.Equal(29.9, api.ArtigoPvpParaClienteGet("CAM001", "1"))
         Assert.Equal(25, api.ArtigoPvpParaClienteGet("CAM001", "2"))
         Assert.Equal(0, api.ArtigoPvpParaClienteGet("XX", "2"))
+
+        Using cn As New SqliteConnection("Data Source=erp.db"), cmd As New SqliteCommand("DROP TABLE [Price]", cn)
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim falha = Assert.Throws(Of ServiceModel.FaultException)(Sub() api.ArtigoPvpParaClienteGet("CAM001", "2"))
+        Assert.Contains("ArtigoPvpParaClienteGet Erro::", falha.Message)
     End Sub
 
     <Fact>

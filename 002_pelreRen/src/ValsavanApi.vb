@@ -494,8 +494,8 @@ Public Class ValsavanApi : Implements IValsavanApi, IDisposable
     End Function
 
     ''' <summary>
-    ''' The result is a plain Double. When the connector throws, the value returned is the initial
-    ''' 0.
+    ''' The result is a plain Double. When the connector throws, the caller gets a SOAP fault with
+    ''' the error's message instead of a price.
     ''' </summary>
     Public Function ArtigoPvpParaClienteGet(Artigo As String, Cliente As String) As Double Implements IValsavanApi.ArtigoPvpParaClienteGet
 
@@ -511,6 +511,7 @@ Public Class ValsavanApi : Implements IValsavanApi, IDisposable
             If Not IsNothing(ex.InnerException) Then
                 res.Message &= vbCrLf & ex.InnerException.Message
             End If
+            Throw New ServiceModel.FaultException(res.Message)
         End Try
 
         Return RetVal
