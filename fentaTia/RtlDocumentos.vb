@@ -8,7 +8,7 @@ Imports dorroTec
 Public Class RtlDocumentos : Implements IDisposable
 
 
-    Const cFenvaRix As String = "{B43E2B7C-E4F9-478B-8DCB-AC9A19C3AEDE}"
+    Const cVersaoOrgani As String = "{B43E2B7C-E4F9-478B-8DCB-AC9A19C3AEDE}"
 
     Private disposed As Boolean = False
     Private gl_Settings As WsSettings = Nothing
@@ -37,7 +37,7 @@ Public Class RtlDocumentos : Implements IDisposable
         gl_Versao = versao
         ' The alternative database values are set only for this version key. For any other value
         ' they keep whatever an earlier construction left.
-        If (gl_Versao = cFenvaRix) Then
+        If (gl_Versao = cVersaoOrgani) Then
             RtlHlpDb.mAltDbDataBase = gl_Settings.DBAltBaseDados
             RtlHlpDb.mAltDbPassword = gl_Settings.DBAltPassword
             RtlHlpDb.mAltDbServer = gl_Settings.DBAltServer
@@ -185,9 +185,9 @@ Public Class RtlDocumentos : Implements IDisposable
             doc.DocHeader.Vendedor = ConfigurationManager.AppSettings("DocEncVendedor") ' OK
             strCriterio = ConfigurationManager.AppSettings("DocEncIVAInc")
 
-            ' The tax-included flag and Processo are set only for the cFenvaRix version; otherwise
+            ' The tax-included flag and Processo are set only for the cVersaoOrgani version; otherwise
             ' they keep the entity defaults.
-            If (gl_Versao = cFenvaRix) Then
+            If (gl_Versao = cVersaoOrgani) Then
 
                 doc.DocHeader.IvaIncluido = True
                 ' IvaIncluido ends up True only when DocEncIVAInc is "S", ignoring case and
@@ -310,7 +310,7 @@ Public Class RtlDocumentos : Implements IDisposable
             doc.DocHeader.Vendedor = ConfigurationManager.AppSettings("DocEncVendedor") ' OK
             strCriterio = ConfigurationManager.AppSettings("DocEncIVAInc")
 
-            If (gl_Versao = cFenvaRix) Then
+            If (gl_Versao = cVersaoOrgani) Then
 
                 doc.DocHeader.IvaIncluido = True
                 doc.DocHeader.IvaIncluido = IIf(strCriterio.ToUpper().Trim() = "S", True, False)
@@ -477,10 +477,10 @@ Public Class RtlDocumentos : Implements IDisposable
             If (dtArtigo.Rows.Count > 0) Then
 
                 ' Definir linha do determinado artigo
-                Dim artgigoRow As DataRow = dtArtigo.Rows(0)
+                Dim artigoRow As DataRow = dtArtigo.Rows(0)
 
                 ' Obter propriedades
-                Dim StockDisponivelArm1 As Double = RtlHlpDb.NotNull(Of Object)(artgigoRow("STOCKDISPONIVELARM1"), 0)
+                Dim StockDisponivelArm1 As Double = RtlHlpDb.NotNull(Of Object)(artigoRow("STOCKDISPONIVELARM1"), 0)
 
                 ' Requesting exactly the available stock passes: with 5 available, 5 passes and 6
                 ' fails. A null stock counts as 0, so any positive quantity fails.
@@ -548,10 +548,10 @@ Public Class RtlDocumentos : Implements IDisposable
             Doc_db.DocHeader.IvaIncluido = False
             Doc_db.DocHeader.Terceiro = ConfigurationManager.AppSettings("TelvinorTerceiro") ' OK
             Dim Armazem As String = ConfigurationManager.AppSettings("TelvinorArmazem")
-            Dim PRP As String = ConfigurationManager.AppSettings("TelvinorPVP")
-            Dim PRPnum As Integer = 0
+            Dim PVP As String = ConfigurationManager.AppSettings("TelvinorPVP")
+            Dim PVPnum As Integer = 0
             ' A missing or non-numeric TelvinorPVP leaves the price list at 0.
-            Integer.TryParse(PRP, PRPnum)
+            Integer.TryParse(PVP, PVPnum)
 
             For Each line In docresult.DocLines
 
@@ -561,13 +561,13 @@ Public Class RtlDocumentos : Implements IDisposable
                 NovaLin.Armazem = Armazem
 
                 ' Obter Preco de venda
-                Dim dtArtigoPreco As DataTable = RtlHlpDb.ArtigosPrecoVendaAlternativaGet(NovaLin.ArtigoId, 0, PRPnum)
+                Dim dtArtigoPreco As DataTable = RtlHlpDb.ArtigosPrecoVendaAlternativaGet(NovaLin.ArtigoId, 0, PVPnum)
 
                 ' The unit price is replaced by the alternative price for that list. No price row
                 ' sets it to 0.
                 If (dtArtigoPreco.Rows.Count > 0) Then
-                    Dim artgigoRow As DataRow = dtArtigoPreco.Rows(0)
-                    NovaLin.PrecoUnitario = RtlHlpDb.NotNull(Of Object)(artgigoRow("UnitPrice"), 0)
+                    Dim artigoRow As DataRow = dtArtigoPreco.Rows(0)
+                    NovaLin.PrecoUnitario = RtlHlpDb.NotNull(Of Object)(artigoRow("UnitPrice"), 0)
                 Else
                     NovaLin.PrecoUnitario = 0
                 End If
@@ -690,7 +690,7 @@ Public Class RtlDocumentos : Implements IDisposable
     ''' doc yields a new document with an error.
     ''' </summary>
     Public Function DocumentoDeleteLine(ByVal doc As dorroTec.RtlDocumentoComercial, ByVal iNumLinha As Integer) As dorroTec.RtlDocumentoComercial
-        Dim bFindLIne As Boolean = False
+        Dim bFindLine As Boolean = False
 
         Try
             If IsNothing(doc) Then
@@ -702,12 +702,12 @@ Public Class RtlDocumentos : Implements IDisposable
                     If (linha.Linha = iNumLinha) Then
 
                         linha.Status = RtlDocumentoComercialLin.enumLineStatus.Delete
-                        bFindLIne = True
+                        bFindLine = True
                         Exit For
                     End If
                 Next
 
-                If bFindLIne Then
+                If bFindLine Then
 
                     doc.Type = EnumResultType.ResultOK
                     doc.Message = ""

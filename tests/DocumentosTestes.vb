@@ -5,7 +5,7 @@
 Public Class DocumentosTestes
     Inherits BaseDados
 
-    Private Const cFenvaRix As String = "{B43E2B7C-E4F9-478B-8DCB-AC9A19C3AEDE}"
+    Private Const cVersaoOrgani As String = "{B43E2B7C-E4F9-478B-8DCB-AC9A19C3AEDE}"
 
     Private ReadOnly api As New ValsavanApi()
     Private ReadOnly docs As New RtlDocumentos()
@@ -102,7 +102,7 @@ Public Class DocumentosTestes
         Assert.Equal(2.5, d.DocLines(0).Quantidade)
         Assert.Equal(84.9, d.DocHeader.TotalMercadoria, 2)
 
-        Dim ixvolor As RtlDocumentoComercial = New RtlDocumentos(cFenvaRix).DocumentoInserirExIxvolor("2", "01-12-2026", "CAM002" & Chr(254) & "1" & Chr(254) & "1" & Chr(254) & "12,3")
+        Dim ixvolor As RtlDocumentoComercial = New RtlDocumentos(cVersaoOrgani).DocumentoInserirExIxvolor("2", "01-12-2026", "CAM002" & Chr(254) & "1" & Chr(254) & "1" & Chr(254) & "12,3")
         Assert.Equal("EIX", ixvolor.DocHeader.TipoDocumento)
         Assert.Equal("B", ixvolor.DocHeader.Serie)
         Assert.True(ixvolor.DocHeader.IvaIncluido)
