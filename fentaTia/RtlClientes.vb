@@ -514,8 +514,7 @@ Public Class RtlClientes
        Return retObj
    End Function
    Public Function ClientePadraoGet() As String
-       Dim ClientePadrao As String = gl_Settings.DefaultCliente
-       Return ClientePadrao
+       Return gl_Settings.DefaultCliente
    End Function
    '
    ' Local services

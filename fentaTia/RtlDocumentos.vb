@@ -166,7 +166,6 @@ Public Class RtlDocumentos : Implements IDisposable
     Public Function DocumentoInserirEx(ByVal Cliente As String, ByVal Data As String, ByVal Linhas As String) As dorroTec.RtlDocumentoComercial
 
         Dim doc As New dorroTec.RtlDocumentoComercial()
-        Dim doc_res As New dorroTec.RtlDocumentoComercial()
 
         Dim line As dorroTec.RtlDocumentoComercialLin
         Dim strCriterio As String = ""
@@ -193,7 +192,7 @@ Public Class RtlDocumentos : Implements IDisposable
                 ' IvaIncluido ends up True only when DocEncIVAInc is "S", ignoring case and
                 ' surrounding spaces. If that setting is absent, ToUpper throws and the call
                 ' returns an error without inserting.
-                doc.DocHeader.IvaIncluido = IIf(strCriterio.ToUpper().Trim() = "S", True, False)
+                doc.DocHeader.IvaIncluido = strCriterio.ToUpper().Trim() = "S"
 
                 doc.DocHeader.Processo = "ENC-WEB"
 
@@ -293,7 +292,6 @@ Public Class RtlDocumentos : Implements IDisposable
     Public Function DocumentoInserirExIxvolor(ByVal Cliente As String, ByVal Data As String, ByVal Linhas As String) As dorroTec.RtlDocumentoComercial
 
         Dim doc As New dorroTec.RtlDocumentoComercial()
-        Dim doc_res As New dorroTec.RtlDocumentoComercial()
 
         Dim line As dorroTec.RtlDocumentoComercialLin
         Dim strCriterio As String = ""
@@ -313,7 +311,7 @@ Public Class RtlDocumentos : Implements IDisposable
             If (gl_Versao = cVersaoOrgani) Then
 
                 doc.DocHeader.IvaIncluido = True
-                doc.DocHeader.IvaIncluido = IIf(strCriterio.ToUpper().Trim() = "S", True, False)
+                doc.DocHeader.IvaIncluido = strCriterio.ToUpper().Trim() = "S"
 
                 doc.DocHeader.Processo = "ENC-WEB-IXVOLOR"
 
@@ -402,7 +400,6 @@ Public Class RtlDocumentos : Implements IDisposable
 
     Public Function DocumentoPdfGet(ByVal Tipo As String, ByVal Serie As String, ByVal numero As Int64) As dorroTec.RtlDocumentoComercialPdf
         Dim DocPdf As New dorroTec.RtlDocumentoComercialPdf
-        Dim strFilePdf As String = String.Empty
 
         gl_Log.WriteEntry("DocumentoPdfGet Inicio Tipo " & Tipo & " Numero " & numero.ToString() & " Serie " & Serie.ToString(), garvaRen2020.SbsLogger.LogEntryType.EntryInformation, True)
 
@@ -519,14 +516,6 @@ Public Class RtlDocumentos : Implements IDisposable
     Private Function TelvinorDocumentInsert(ByVal docresult As dorroTec.RtlDocumentoComercial) As dorroTec.RtlDocumentoComercial
         Dim Doc_db As New dorroTec.RtlDocumentoComercial
         Dim iRtlApi As New RtlRetailApi()
-        Dim TipoDocumento As String = String.Empty
-        Dim Serie As String = String.Empty
-        Dim Numero As Integer = 0
-        Dim Terceiro As String = String.Empty
-        Dim Filial As String = String.Empty
-        Dim artigo As String = String.Empty
-        Dim vizualizaMsg As Boolean = False
-        Dim errormsg As String = String.Empty
         Try
 
             ' These use the Alt settings, not the ones of the main insert.
@@ -556,8 +545,7 @@ Public Class RtlDocumentos : Implements IDisposable
             For Each line In docresult.DocLines
 
 
-                Dim NovaLin As New dorroTec.RtlDocumentoComercialLin()
-                NovaLin = RtlHlpDb.GetCopy(Of dorroTec.RtlDocumentoComercialLin)(line)
+                Dim NovaLin As dorroTec.RtlDocumentoComercialLin = RtlHlpDb.GetCopy(Of dorroTec.RtlDocumentoComercialLin)(line)
                 NovaLin.Armazem = Armazem
 
                 ' Obter Preco de venda
@@ -608,9 +596,7 @@ Public Class RtlDocumentos : Implements IDisposable
 
     Public Function DocumentoCreate() As dorroTec.RtlDocumentoComercial
 
-        Dim result As New dorroTec.RtlDocumentoComercial()
-
-        Return result
+        Return New dorroTec.RtlDocumentoComercial()
     End Function
 
     Public Function DocumentoCreateLine() As dorroTec.RtlDocumentoComercialLin

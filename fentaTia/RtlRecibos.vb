@@ -114,8 +114,7 @@ Public Class RtlRecibos
     ''' Returns an empty receipt with its default values.
     ''' </summary>
     Public Function ReciboCreate() As RtlDocumentoRecibo
-        Dim res As New RtlDocumentoRecibo
-        Return res
+        Return New RtlDocumentoRecibo
     End Function
 
     Public Function DocumentoCreateLine() As RtlDocumentoReciboLin

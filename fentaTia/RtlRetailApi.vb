@@ -262,7 +262,7 @@ Public Class RtlRetailApi
 
             cli.Grupo = OperationExtract(sBuffer, "Grupo= ")
             Tmp = OperationExtract(sBuffer, "Inactivo= ")
-            cli.Inactivo = IIf((Tmp = "1" Or Tmp = "True"), True, False)
+            cli.Inactivo = (Tmp = "1" Or Tmp = "True")
             Tmp = OperationExtract(sBuffer, "LinhaPreco= ")
             ' Read from "LinhaPreco= ", which ClienteCopyEntidadeToBuffer never writes, so this
             ' value comes only from the service.
@@ -306,7 +306,6 @@ Public Class RtlRetailApi
     ''' a "|" inside one cuts that field when it is read back.
     ''' </summary>
     Private Sub ClienteCopyEntidadeToBuffer(ByRef sBuffer As String, cli As RtlCliente)
-        Dim Tmp As String = String.Empty
         Try
             sBuffer = String.Empty
             sBuffer = sBuffer & "ClienteGlobal= 0" & "|"
@@ -474,10 +473,8 @@ Public Class RtlRetailApi
 
                     ' Created here because DocumentoCopyBufferToEntidade writes into the header
                     ' and the list without creating them.
-                    Dim DocH As New RtlDocumentoComercialCab
-                    Dim DocL As New List(Of RtlDocumentoComercialLin)
-                    Res.DocHeader = DocH
-                    Res.DocLines = DocL
+                    Res.DocHeader = New RtlDocumentoComercialCab
+                    Res.DocLines = New List(Of RtlDocumentoComercialLin)
 
                     Call DocumentoCopyBufferToEntidade(Buffer, Res)
                 Else
@@ -667,10 +664,8 @@ Public Class RtlRetailApi
 
                 sRsp = OperationExtract(Buffer, "Estado= ")
                 If sRsp = "1" Then
-                    Dim DocH As New RtlDocumentoComercialCab
-                    Dim DocL As New List(Of RtlDocumentoComercialLin)
-                    Res.DocHeader = DocH
-                    Res.DocLines = DocL
+                    Res.DocHeader = New RtlDocumentoComercialCab
+                    Res.DocLines = New List(Of RtlDocumentoComercialLin)
 
                     Call DocumentoCopyBufferToEntidade(Buffer, Res)
 
@@ -703,7 +698,6 @@ Public Class RtlRetailApi
     ''' blocks, so header keys are never looked up in line text.
     ''' </summary>
     Private Sub DocumentoCopyBufferToEntidade(sBuffer As String, doc As RtlDocumentoComercial)
-        Dim Tmp As String = String.Empty
         Try
             Dim sTmpH As String
             Dim sTmpL As String
@@ -714,7 +708,7 @@ Public Class RtlRetailApi
             If sTmpH.Length > 0 Then
                 doc.DocHeader.Ano = 0
                 Integer.TryParse(OperationExtract(sTmpH, "Ano= "), doc.DocHeader.Ano)
-                doc.DocHeader.Anulado = IIf(Trim(OperationExtract(sTmpH, "Anulado=  ")) = "1", True, False)
+                doc.DocHeader.Anulado = Trim(OperationExtract(sTmpH, "Anulado=  ")) = "1"
                 ' The header date comes back under "DataCriacao= ", the same key
                 ' DocumentoCopyEntidadeToBuffer writes.
                 doc.DocHeader.Data = OperationExtract(sTmpH, "DataCriacao= ")
@@ -724,8 +718,8 @@ Public Class RtlRetailApi
                 doc.DocHeader.DescargaLocalidade = OperationExtract(sTmpH, "DescargaLocalidade=  ")
                 doc.DocHeader.DescargaMorada = OperationExtract(sTmpH, "DescargaMorada=  ")
                 doc.DocHeader.DescargaPais = OperationExtract(sTmpH, "DescargaPais=  ")
-                doc.DocHeader.IvaIncluido = IIf(Trim(OperationExtract(sTmpH, "IvaIncluido=  ")) = "1", True, False)
-                doc.DocHeader.Liquidado = IIf(Trim(OperationExtract(sTmpH, "Liquidado=  ")) = "1", True, False)
+                doc.DocHeader.IvaIncluido = Trim(OperationExtract(sTmpH, "IvaIncluido=  ")) = "1"
+                doc.DocHeader.Liquidado = Trim(OperationExtract(sTmpH, "Liquidado=  ")) = "1"
                 ' Matricula is never read from the answer; it is always cleared.
                 doc.DocHeader.Matricula = ""
                 doc.DocHeader.Numero = 0
@@ -752,7 +746,7 @@ Public Class RtlRetailApi
                 doc.DocHeader.ValorPortes = 0
                 Double.TryParse(OperationExtract(sTmpH, "TotalPortes= "), doc.DocHeader.TotalPortes)
 
-                doc.DocHeader.Convertida = IIf(Trim(OperationExtract(sTmpH, "Convertida=  ")) = "1", True, False)
+                doc.DocHeader.Convertida = Trim(OperationExtract(sTmpH, "Convertida=  ")) = "1"
 
             End If
             If sTmpL.Length > 0 Then
@@ -814,7 +808,6 @@ Public Class RtlRetailApi
     End Sub
 
     Private Sub DocumentoCopyEntidadeToBuffer(ByRef sBuffer As String, doc As RtlDocumentoComercial)
-        Dim Tmp As String = String.Empty
         Try
             sBuffer = String.Empty
             ' No "|" follows the block marker. OperationExtractBlock strips the markers, so the
@@ -919,10 +912,8 @@ Public Class RtlRetailApi
                 sRsp = OperationExtract(Buffer, "Estado= ")
                 If sRsp = "1" Then
 
-                    Dim DocH As New RtlDocumentoReciboCab
-                    Dim DocL As New List(Of RtlDocumentoReciboLin)
-                    Res.DocHeader = DocH
-                    Res.DocLines = DocL
+                    Res.DocHeader = New RtlDocumentoReciboCab
+                    Res.DocLines = New List(Of RtlDocumentoReciboLin)
 
                     Call ReciboCopyBufferToEntidade(Buffer, Res)
                 Else
@@ -1084,7 +1075,6 @@ Public Class RtlRetailApi
     ''' read only when a header block was found.
     ''' </summary>
     Private Sub ReciboCopyBufferToEntidade(sBuffer As String, doc As RtlDocumentoRecibo)
-        Dim Tmp As String = String.Empty
         Try
             Dim sTmpH As String
             Dim sTmpL As String
@@ -1142,7 +1132,6 @@ Public Class RtlRetailApi
     ''' receipt line not marked Deleted.
     ''' </summary>
     Private Sub ReciboCopyEntidadeToBuffer(ByRef sBuffer As String, doc As RtlDocumentoRecibo)
-        Dim Tmp As String = String.Empty
         Try
             sBuffer = String.Empty
             sBuffer = sBuffer & "<HEADER_BEG>"
@@ -1232,7 +1221,6 @@ Public Class RtlRetailApi
     ''' </summary>
     Private Sub ServiceOperationsInsert(Comando As Integer, text As String, caller As String)
 
-        Dim Res As New DataTable
         Dim sql As String = String.Empty
         sql = sql & "INSERT INTO  [UX_velvovoRTLOperations] "
         sql = sql & "             ([ComandoId],[ComandoTxt],[ComandoRes],[ComandoStatus],[DataCriacao],[DataOpercao],[CallerId]) "
@@ -1302,7 +1290,6 @@ Public Class RtlRetailApi
     ''' </summary>
     Private Sub ServiceOperationUpdateStatus(ComandoGuid As String, status As Integer, resp As String)
 
-        Dim Res As New DataTable
         Dim sql As String = String.Empty
         Dim Tmp As String
         Tmp = resp.Replace("'", "")
@@ -1331,7 +1318,6 @@ Public Class RtlRetailApi
     ''' </summary>
     Private Sub ServiceOperationsFault(Comando As Integer, caller As String)
 
-        Dim Res As New DataTable
         Dim sql As String = String.Empty
         sql = sql & "UPDATE [UX_velvovoRTLOperations] SET ComandoStatus=9999  WHERE (ComandoId=" & Comando & ") AND (CallerId=@CallerId) AND (ComandoStatus<>2) AND (ComandoStatus<>1) "
 
